@@ -1,0 +1,5 @@
+Namespace DrasaRix
+Partial Public Class PBYButton
+
+End Class
+End Namespace
