@@ -140,6 +140,7 @@ Public Class WindowSlide
     Friend Sub NewOpenFile(ByVal FileName As String, ByVal ShowVideo As Boolean, ByVal AutoPlayVideo As Boolean, ByVal ShowTitleInSlide As Boolean, ByVal IsFillScreen As Boolean)
         OpeningFileName = FileName
         myAutoPlayVideo = AutoPlayVideo
+        myShowTitleInSlide = ShowTitleInSlide
         FillScreen.IsChecked = IsFillScreen
         SetFillScreen()
         Dim bb As New FileInfo(FileName)
@@ -283,7 +284,7 @@ Public Class WindowSlide
                 Image1.LayoutTransform = New System.Windows.Media.RotateTransform(RotateAngle)
                 Image1.Source = decoder
                 OpeningFileName = FileName
-                If myTitle <> Nothing Then
+                If myShowTitleInSlide AndAlso myTitle <> Nothing Then
                     GridImageTitle.Visibility = Visibility.Visible
                     ImageTitle.Text = myTitle
                 End If

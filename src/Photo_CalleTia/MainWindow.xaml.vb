@@ -434,6 +434,7 @@ Public Class WindowMain
 
             OpeningFileName = FileName
             Me.PBYButton.ImageFileName = FileName
+            Me.PBYButton_Copy.ImageFileName = FileName
             ' Setting zooming suppresses the refit inside ZoomCheck_Checked. The explicit call
             ' below refits even when the box was already checked and no event fires.
             zooming = True
@@ -500,7 +501,7 @@ Public Class WindowMain
         OpenVideo = False
         'Image
         Try
-            Dim mediaSource As New Uri(FileName, UriKind.Relative)
+            Dim mediaSource As New Uri(FileName, UriKind.RelativeOrAbsolute)
             Me.VideoPlayer.VideoSource = mediaSource
             If MySetting.AutoPlayVideo Then
                 Me.VideoPlayer.PlayVideo()
