@@ -551,9 +551,10 @@ Public Class ControlImageMetadata
 
         Try
             '闪光灯模式
-            Dim iFlash As Short = metadata.GetQuery("/app1/ifd/exif/{ushort=37385}") '闪光指示
-            ' A value of 0, including a missing tag, is shown as unknown.
-            If iFlash = 0 Then
+            Dim FlashTag As Object = metadata.GetQuery("/app1/ifd/exif/{ushort=37385}") '闪光指示
+            Dim iFlash As Short = FlashTag
+            ' Only a missing tag is shown as unknown; 0 means the flash did not fire.
+            If FlashTag Is Nothing Then
                 exif_Data = unknown
             Else
                 exif_Data = ""
@@ -625,9 +626,9 @@ Public Class ControlImageMetadata
                     Case "6"
                         exif_Data = My.Resources.UI_Text.EXIF_MeteringMode_Partial '"部分测光"            '6:部分测光
                     Case "255"
-                        exif_Data = My.Resources.UI_Text.EXIF_Unknown ' "未知"     '255:其他
+                        exif_Data = My.Resources.UI_Text.EXIF_Other '"其他"     '255:其他
                     Case Else
-                        exif_Data = My.Resources.UI_Text.EXIF_Other '"其他"
+                        exif_Data = My.Resources.UI_Text.EXIF_Unknown ' "未知"
                 End Select
             End If
         Catch ex As Exception
@@ -792,6 +793,8 @@ Public Class ControlImageMetadata
         '光圈
         Try
             exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37378}")) '光圈 ApertureValue	0/1
+            ' An APEX value: the f-number is 2^(AV/2). Example: 3 gives F2.828.
+            If exif_Data <> unknown Then exif_Data = Math.Pow(2, exif_Data / 2)
         Catch ex As Exception
             exif_Data = Nothing
         End Try
@@ -821,9 +824,11 @@ Public Class ControlImageMetadata
         myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_DigitalZoomRatio, exif_Data))
 
         '换算成35mm法相机焦距
-        exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=41989}")) 'FocalLengthIn35mmFilm	0
-        If exif_Data <> unknown Then
-            exif_Data = Left(exif_Data, 5) & "mm"
+        exif_Data = metadata.GetQuery("/app1/ifd/exif/{ushort=41989}") 'FocalLengthIn35mmFilm	0, a plain SHORT
+        If exif_Data = Nothing OrElse exif_Data = "0" Then
+            exif_Data = unknown
+        Else
+            exif_Data = exif_Data & "mm"
         End If
         myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_FocalLengthIn35mmFilm, exif_Data))
 
@@ -930,7 +935,8 @@ Public Class ControlImageMetadata
         '光圈值
         exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37381}")) 'MaxApertureValue	0/1
         If exif_Data <> unknown Then
-            exif_Data = "F" & exif_Data
+            ' An APEX value, like ApertureValue above.
+            exif_Data = "F" & Left(Math.Pow(2, exif_Data / 2), 5)
         End If
         myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_MaxAperture, exif_Data))
 
@@ -942,7 +948,7 @@ Public Class ControlImageMetadata
         myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_ShutterSpeedValue, exif_Data))
 
         '镜头的最近对焦距离
-        exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=41989}")) 'SubjectDistance
+        exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37382}")) 'SubjectDistance
         If exif_Data <> unknown Then
             exif_Data = Left(exif_Data, 5) & "M"
         End If
@@ -1036,8 +1042,8 @@ Public Class ControlImageMetadata
     End Function
 
     ''' <summary>
-    ''' Signed fraction packed like EXIF_CYPE_5. Each half goes through CShort, so a half outside
-    ''' -32768..32767 throws and the Catch returns unknown. Example: 0/6 gives "0".
+    ''' Signed fraction packed like EXIF_CYPE_5. Each half is read as a signed 32-bit number.
+    ''' Example: 0/6 gives "0", and -2/3 gives "-0.666...".
     ''' </summary>
     Private Function EXIF_CYPE_10_Decimal(ByVal value As Long) As String '10分数表示 曝光补偿
         'int 2[列]型 分數表示
@@ -1045,7 +1051,7 @@ Public Class ControlImageMetadata
             If value = 0 Then
                 Return unknown
             End If
-            Return (CShort(value And &HFFFFFFFFL) / CShort((value And &HFFFFFFFF00000000L) >> 32)).ToString
+            Return (((value << 32) >> 32) / (value >> 32)).ToString
         Catch ex As Exception
             Return unknown
         End Try
@@ -1073,13 +1079,15 @@ Public Class ControlImageMetadata
             Me.Cursor = Cursors.Wait
 
             If UserChanged_Title Then
+                Dim fs As System.IO.FileStream = Nothing
+                Dim CurrentImage As System.Drawing.Image = Nothing
                 Try
 #Region "Jpeg of Windows"
                     ' Saving has three tiers. First the WIC in-place writer sets the typed
                     ' property. Then it writes the raw XP tag. Last, GDI+ re-encodes the whole
                     ' file. TrySave returns False without throwing when the existing metadata
                     ' block has no room for the new value.
-                    Dim fs As New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                    fs = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                     Dim decoder As New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                     Dim newimage As BitmapFrame = decoder.Frames(0)
 
@@ -1114,7 +1122,7 @@ Public Class ControlImageMetadata
 #Region "Jpeg of Framework"
                         ' PropertyItem has no public constructor, so one is taken from a bundled
                         ' resource image and every field is overwritten below.
-                        Dim CurrentImage As System.Drawing.Image = My.Resources.Resources.i
+                        CurrentImage = My.Resources.Resources.i
                         Dim ImageProp As System.Drawing.Imaging.PropertyItem = CurrentImage.PropertyItems(0)
 
                         CurrentImage.Dispose()
@@ -1167,18 +1175,25 @@ Public Class ControlImageMetadata
 #End Region
 
                     End If
+                    ' The saved text is now the file's, so Cancel returns to it.
+                    TitleInImage = ImageTitle.Text
                 Catch ex As Exception
                     ' Each field has its own Try, so a failed title save still lets the comment
                     ' and rating be attempted. Each failure shows its own message.
                     MsgBox(ex.Message)
+                Finally
+                    If fs IsNot Nothing Then fs.Dispose()
+                    If CurrentImage IsNot Nothing Then CurrentImage.Dispose()
                 End Try
             End If
 
             If UserChanged_Comment Then
 
+                Dim fs As System.IO.FileStream = Nothing
+                Dim CurrentImage As System.Drawing.Image = Nothing
                 Try
 #Region "Jpeg of Windows"
-                    Dim fs As New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                    fs = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                     Dim decoder As New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                     Dim newimage As BitmapFrame = decoder.Frames(0)
 
@@ -1212,7 +1227,7 @@ Public Class ControlImageMetadata
                     If Not successful Then
 
 #Region "Jpeg of Framework"
-                        Dim CurrentImage As System.Drawing.Image = My.Resources.Resources.i
+                        CurrentImage = My.Resources.Resources.i
                         Dim ImageProp As System.Drawing.Imaging.PropertyItem = CurrentImage.PropertyItems(0)
 
                         CurrentImage.Dispose()
@@ -1252,9 +1267,13 @@ Public Class ControlImageMetadata
 
 #End Region
                     End If
+                    CommentInImage = ImageComment.Text
 
                 Catch ex As Exception
                     MsgBox(ex.Message)
+                Finally
+                    If fs IsNot Nothing Then fs.Dispose()
+                    If CurrentImage IsNot Nothing Then CurrentImage.Dispose()
                 End Try
             End If
 
@@ -1262,9 +1281,11 @@ Public Class ControlImageMetadata
             ' itself.
             If ImageRating.ValueChangedByUser Then
 
+                Dim fs As System.IO.FileStream = Nothing
+                Dim CurrentImage As System.Drawing.Image = Nothing
                 Try
 #Region "Jpeg of Windows"
-                    Dim fs As New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                    fs = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                     Dim decoder As New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                     Dim newimage As BitmapFrame = decoder.Frames(0)
 
@@ -1304,7 +1325,7 @@ Public Class ControlImageMetadata
                     If Not successful Then
 
 #Region "Jpeg of Framework"
-                        Dim CurrentImage As System.Drawing.Image = My.Resources.Resources.i
+                        CurrentImage = My.Resources.Resources.i
                         Dim ImageProp As System.Drawing.Imaging.PropertyItem = CurrentImage.PropertyItems(0)
 
                         CurrentImage.Dispose()
@@ -1349,9 +1370,14 @@ Public Class ControlImageMetadata
 
 #End Region
                     End If
+                    ' Setting the value makes it the one that Cancel's undo returns to.
+                    ImageRating.RatingValue = ImageRating.RatingValue
 
                 Catch ex As Exception
                     MsgBox(ex.Message)
+                Finally
+                    If fs IsNot Nothing Then fs.Dispose()
+                    If CurrentImage IsNot Nothing Then CurrentImage.Dispose()
                 End Try
             End If
 
@@ -1460,6 +1486,8 @@ Public Class ControlImageMetadata
 
     Private Sub LoadImageBar()
 
+        ' Shown again only once the new histogram is drawn.
+        ImageBar.Visibility = Windows.Visibility.Hidden
         Try
             Dim fi As FileStream = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
 

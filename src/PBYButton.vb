@@ -286,10 +286,13 @@ EndCheck:
     ''' <param name="e"></param>
     Private Sub Photo_Bon_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Photo_Bon.Click
         RaiseEvent ButtonPBFB_Click(sender, e)
-        ' The program is launched only when a path was found. Unlike PBY_Click, a failure of
-        ' Process.Start here is not caught.
+        ' The program is launched only when a path was found. As in PBY_Click, a failure of
+        ' Process.Start (a stale path, a program that fails to start) is swallowed.
         If PB <> Nothing AndAlso PB <> "" Then
-            Process.Start(PB, Chr(34) & Image_FileName & Chr(34))
+            Try
+                Process.Start(PB, Chr(34) & Image_FileName & Chr(34))
+            Catch ex As Exception
+            End Try
         End If
     End Sub
     ''' <summary>
@@ -301,7 +304,10 @@ EndCheck:
     Private Sub Face_Bon_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Face_Bon.Click
         RaiseEvent ButtonPBFB_Click(sender, e)
         If FB <> Nothing AndAlso FB <> "" Then
-            Process.Start(FB, Chr(34) & Image_FileName & Chr(34))
+            Try
+                Process.Start(FB, Chr(34) & Image_FileName & Chr(34))
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 

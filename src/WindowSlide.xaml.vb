@@ -166,8 +166,9 @@ Public Class WindowSlide
     Private Sub OpenPath(ByVal Path As DirectoryInfo, ByVal ShowVideo As Boolean)
         For Each aa As FileInfo In Path.GetFiles
             ' Contains tests the extension as a substring of the whole list, so a match needs its
-            ' text somewhere in the list, not a whole entry.
-            If ".jpg;.jpeg;.bmp;.png;.gif;.tif;.tiff;.wdp".Contains(aa.Extension.ToLower) Then
+            ' text somewhere in the list, not a whole entry. An empty extension is a substring of
+            ' any list, so files without one are skipped.
+            If aa.Extension.Length > 0 AndAlso ".jpg;.jpeg;.bmp;.png;.gif;.tif;.tiff;.wdp".Contains(aa.Extension.ToLower) Then
                 Dim bb1 As New WindowMain.ImageFileInPath
                 bb1.FileFullName = aa.FullName
                 bb1.FileName = aa.Name
@@ -175,7 +176,7 @@ Public Class WindowSlide
                 bb1.IsImage = True
                 OpeningPath.Add(bb1)
             ElseIf ShowVideo = True Then
-                If ".drv-ms;.mpeg;.mpg;.m1v;.mpe;.ifo;.vob;.asf;.wm;.wmv;.wmd;.avi".Contains(aa.Extension.ToLower) Then
+                If aa.Extension.Length > 0 AndAlso ".drv-ms;.mpeg;.mpg;.m1v;.mpe;.ifo;.vob;.asf;.wm;.wmv;.wmd;.avi".Contains(aa.Extension.ToLower) Then
                     Dim bb1 As New WindowMain.ImageFileInPath
                     bb1.FileFullName = aa.FullName
                     bb1.FileName = aa.Name

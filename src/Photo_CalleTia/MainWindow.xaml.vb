@@ -25,6 +25,8 @@ Public Class WindowMain
     Private openingImageHeight As Integer
     Private openingImageRoate As Integer = 0
     Private openingImageRoateChanged As Boolean = False
+    ' The turn that RoateImageFile has already written into the open file's pixels.
+    Private openingImageRoateSaved As Integer = 0
 
     '是否展示Home页面的最开始PBY图片
     Private LoadPageByYearDate As Boolean = False
@@ -55,9 +57,10 @@ Public Class WindowMain
     Private Const FO_COPY As Integer = 2
 
     ''' <summary>
-    ''' The ANSI entry point is used, so the strings in SHFILEOPSTRUCT are marshalled as ANSI.
+    ''' The Unicode entry point is used, so paths outside the ANSI code page reach the shell as
+    ''' they are; SHFILEOPSTRUCT's strings are marshalled as Unicode to match.
     ''' </summary>
-    Private Declare Function SHFileOperation Lib "Shell32.dll" Alias "SHFileOperationA" (ByRef lpFileOp As SHFILEOPSTRUCT) As Integer
+    Private Declare Unicode Function SHFileOperation Lib "Shell32.dll" Alias "SHFileOperationW" (ByRef lpFileOp As SHFILEOPSTRUCT) As Integer
 
     Private Sub WindowMain_Initialized(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Initialized
         '设定提示文字
@@ -257,14 +260,15 @@ Public Class WindowMain
         OpeningFileIndex = 0
         For Each di As FileInfo In dir.GetFiles
             '测试文件类型是否支持，仅支持图片和视频
-            If ImageType.Contains(di.Extension.ToLower) Then
+            ' An empty extension is a substring of either list, so files without one are skipped.
+            If di.Extension.Length > 0 AndAlso ImageType.Contains(di.Extension.ToLower) Then
                 Dim MyImageFileInPath As New ImageFileInPath
                 MyImageFileInPath.FileFullName = di.FullName
                 MyImageFileInPath.FileName = di.Name
                 MyImageFileInPath.FileExt = di.Extension.ToLower
                 MyImageFileInPath.IsImage = True
                 OpeningPath.Add(MyImageFileInPath)
-            ElseIf MySetting.ShowVideo AndAlso VideoType.Contains(di.Extension.ToLower) Then
+            ElseIf MySetting.ShowVideo AndAlso di.Extension.Length > 0 AndAlso VideoType.Contains(di.Extension.ToLower) Then
                 Dim MyImageFileInPath As New ImageFileInPath
                 MyImageFileInPath.FileFullName = di.FullName
                 MyImageFileInPath.FileName = di.Name
@@ -409,6 +413,7 @@ Public Class WindowMain
             Me.ButtonDel_Copy.IsEnabled = True
 
             openingImageRoateChanged = False
+            openingImageRoateSaved = 0
 
             ' openingImageWidth and openingImageHeight describe the image as displayed after
             ' rotation. Example: a 4000 x 3000 file with orientation 6 is stored as 3000 x 4000.
@@ -456,23 +461,28 @@ Public Class WindowMain
     ''' read ahead.
     ''' </summary>
     Private Sub OpenNextImageToCache()
-        Dim index As Integer = GetNextImageIndex(OpeningFileIndex)
-        If index = 0 Then
-            Exit Sub
-        End If
-        Dim ImageFileInfo As New FileInfo(OpeningPath.Item(index).FileFullName)
-        If ImageFileInfo.Exists Then
-            Dim imageStreamSource As New FileStream(OpeningPath.Item(index).FileFullName, FileMode.Open, FileAccess.Read, FileShare.Read)
-            Dim image As New BitmapImage
-            Try
-                image.BeginInit()
-                image.StreamSource = imageStreamSource
-                image.EndInit()
-            Catch ex As Exception
-            End Try
+        ' The UI thread may change the list and index meanwhile (a delete, a new folder); a read
+        ' that fails because of that only skips this read-ahead.
+        Try
+            Dim index As Integer = GetNextImageIndex(OpeningFileIndex)
+            If index = 0 Then
+                Exit Sub
+            End If
+            Dim ImageFileInfo As New FileInfo(OpeningPath.Item(index).FileFullName)
+            If ImageFileInfo.Exists Then
+                Dim imageStreamSource As New FileStream(OpeningPath.Item(index).FileFullName, FileMode.Open, FileAccess.Read, FileShare.Read)
+                Dim image As New BitmapImage
+                Try
+                    image.BeginInit()
+                    image.StreamSource = imageStreamSource
+                    image.EndInit()
+                Catch ex As Exception
+                End Try
 
-            imageStreamSource.Close()
-        End If
+                imageStreamSource.Close()
+            End If
+        Catch ex As Exception
+        End Try
     End Sub
     ''' <summary>
     ''' Returns the next index that holds an image, wrapping past the end, and skips video entries
@@ -722,10 +732,13 @@ Public Class WindowMain
     End Sub
 #Region "保存图片"
     Private Sub RoateImageFile(ByVal FileExtension As String)
+        Dim imageStreamSourceForChange As FileStream = Nothing
+        Dim img As System.Drawing.Image = Nothing
         Try
-            Dim imageStreamSourceForChange As New FileStream(OpeningFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(imageStreamSourceForChange)
-            Select Case openingImageRoate Mod 360
+            imageStreamSourceForChange = New FileStream(OpeningFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            img = System.Drawing.Image.FromStream(imageStreamSourceForChange)
+            ' Only the turn made since the last save is applied to the pixels.
+            Select Case (openingImageRoate - openingImageRoateSaved) Mod 360
                 Case 90, -270
                     'Do rotation.
                     img.RotateFlip(System.Drawing.RotateFlipType.Rotate90FlipNone)
@@ -736,6 +749,8 @@ Public Class WindowMain
                     'Do rotation.
                     img.RotateFlip(System.Drawing.RotateFlipType.Rotate270FlipNone)
                 Case Else
+                    ' Turned back to where the file already is: nothing to write.
+                    Exit Sub
             End Select
             imageStreamSourceForChange.Close()
             Select Case FileExtension
@@ -750,9 +765,14 @@ Public Class WindowMain
                 Case Else
                     img.Save(OpeningFileName, System.Drawing.Imaging.ImageFormat.Jpeg)
             End Select
+            openingImageRoateSaved = openingImageRoate
             img.Dispose()
             imageStreamSourceForChange.Dispose()
         Catch ex As Exception
+            MsgBox(ex.Message)
+        Finally
+            If img IsNot Nothing Then img.Dispose()
+            If imageStreamSourceForChange IsNot Nothing Then imageStreamSourceForChange.Dispose()
         End Try
     End Sub
 #End Region
@@ -786,8 +806,10 @@ Private Sub SaveImageRoate()
                             Case Else
                                 JpgOrientation = 1
                         End Select
+                        Dim imageStreamSourceForChange As FileStream = Nothing
+                        Dim img As System.Drawing.Image = Nothing
                         Try
-                            Dim imageStreamSourceForChange As New FileStream(OpeningFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                            imageStreamSourceForChange = New FileStream(OpeningFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                             Dim decoder As New JpegBitmapDecoder(imageStreamSourceForChange, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                             Dim bitmapSource = decoder.Frames(0)
                             Dim metadata As InPlaceBitmapMetadataWriter = bitmapSource.CreateInPlaceBitmapMetadataWriter
@@ -802,7 +824,7 @@ Private Sub SaveImageRoate()
                             imageStreamSourceForChange.Dispose()
                             If Not result Then
                                 '使用传统的转向方法
-                                Dim img As System.Drawing.Image = My.Resources.i
+                                img = My.Resources.i
                                 Dim propItem As System.Drawing.Imaging.PropertyItem = img.PropertyItems(0)
                                 img.Dispose()
                                 imageStreamSourceForChange = New FileStream(OpeningFileName, FileMode.Open, FileAccess.Read, FileShare.Read)
@@ -836,11 +858,16 @@ Private Sub SaveImageRoate()
                             End If
                         Catch ex As Exception
                             MsgBox(ex.Message)
+                        Finally
+                            If img IsNot Nothing Then img.Dispose()
+                            If imageStreamSourceForChange IsNot Nothing Then imageStreamSourceForChange.Dispose()
                         End Try
                     Case Else
                         '其他文件格式使用旧的转向方法
                         RoateImageFile(ImageFileInfo.Extension.ToLower)
                 End Select
+                ' Written once; a later save (the slideshow, then closing) writes only a new turn.
+                openingImageRoateChanged = False
 
                 Me.Cursor = Nothing
             End If
@@ -887,8 +914,9 @@ Private Sub SaveImageRoate()
                 If OpeningPath.Count > 0 Then
                     ' The removed slot is now taken by the following file, so showing "next" from
                     ' index - 1 lands on it. Example: 5 files, the last one (4) deleted,
-                    ' ShowImage(4) exceeds Count - 1 and wraps to 0.
-                    ShowNext(OpeningFileIndex - 1)
+                    ' ShowImage(4) exceeds Count - 1 and wraps to 0. Index - 1 wraps too, so that
+                    ' after deleting file 0 the skip over files that fail to open ends at the last.
+                    ShowNext((OpeningFileIndex + OpeningPath.Count - 1) Mod OpeningPath.Count)
                     If OpeningPath.Count = 1 Then
                         ButtonNext.IsEnabled = False
                         ButtonPrevious.IsEnabled = False
@@ -1444,6 +1472,7 @@ Private Sub SaveImageRoate()
     ''' <summary>
     ''' The field order must match the Win32 SHFILEOPSTRUCT layout.
     ''' </summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
     Public Structure SHFILEOPSTRUCT
         Public hwnd As IntPtr
         Public wFunc As Integer
