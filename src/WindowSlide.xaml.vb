@@ -43,9 +43,6 @@ Public Class WindowSlide
         ' animates opacity to 1 and MouseLeave to 0.5, so below 0.7 means the pointer has left.
         If CtrlBar.Margin.Bottom > 0 And CtrlBar.Opacity < 0.7 Then
             HideToolBar()
-            Try
-            Catch ex As Exception
-            End Try
         End If
         ' One-shot: each real mouse move enables it again for another 2.5 s.
         Timer1.Enabled = False
@@ -126,14 +123,14 @@ Public Class WindowSlide
 
     Private Sub ToolBarAnimation(ByVal ToValue As Double)
         Dim sb As New Storyboard
-        Dim a1 As New ThicknessAnimation
-        With a1
+        Dim MarginAnimation As New ThicknessAnimation
+        With MarginAnimation
             .To = New Thickness(0, 0, 0, ToValue)
             .Duration = New Duration(TimeSpan.FromMilliseconds(400))
         End With
-        Storyboard.SetTargetName(a1, "CtrlBar")
-        Storyboard.SetTargetProperty(a1, New PropertyPath("(FrameworkElement.Margin)"))
-        sb.Children.Add(a1)
+        Storyboard.SetTargetName(MarginAnimation, "CtrlBar")
+        Storyboard.SetTargetProperty(MarginAnimation, New PropertyPath("(FrameworkElement.Margin)"))
+        sb.Children.Add(MarginAnimation)
         sb.Begin(CtrlBar)
     End Sub
 
@@ -143,8 +140,7 @@ Public Class WindowSlide
         myShowTitleInSlide = ShowTitleInSlide
         FillScreen.IsChecked = IsFillScreen
         SetFillScreen()
-        Dim bb As New FileInfo(FileName)
-        OpenPath(bb.Directory, ShowVideo)
+        OpenPath(New FileInfo(FileName).Directory, ShowVideo)
         If OpeningPath.Count > 0 Then
             ' OpeningFileIndex points at the requested file after OpenPath, or stays 0 if the name
             ' was not found.
@@ -164,25 +160,25 @@ Public Class WindowSlide
     End Sub
 
     Private Sub OpenPath(ByVal Path As DirectoryInfo, ByVal ShowVideo As Boolean)
-        For Each aa As FileInfo In Path.GetFiles
+        For Each FileInFolder As FileInfo In Path.GetFiles
             ' Contains tests the extension as a substring of the whole list, so a match needs its
             ' text somewhere in the list, not a whole entry. An empty extension is a substring of
             ' any list, so files without one are skipped.
-            If aa.Extension.Length > 0 AndAlso ".jpg;.jpeg;.bmp;.png;.gif;.tif;.tiff;.wdp".Contains(aa.Extension.ToLower) Then
-                Dim bb1 As New WindowMain.ImageFileInPath
-                bb1.FileFullName = aa.FullName
-                bb1.FileName = aa.Name
-                bb1.FileExt = aa.Extension.ToLower
-                bb1.IsImage = True
-                OpeningPath.Add(bb1)
+            If FileInFolder.Extension.Length > 0 AndAlso WindowMain.ImageType.Contains(FileInFolder.Extension.ToLower) Then
+                Dim MyImageFileInPath As New WindowMain.ImageFileInPath
+                MyImageFileInPath.FileFullName = FileInFolder.FullName
+                MyImageFileInPath.FileName = FileInFolder.Name
+                MyImageFileInPath.FileExt = FileInFolder.Extension.ToLower
+                MyImageFileInPath.IsImage = True
+                OpeningPath.Add(MyImageFileInPath)
             ElseIf ShowVideo = True Then
-                If aa.Extension.Length > 0 AndAlso ".drv-ms;.mpeg;.mpg;.m1v;.mpe;.ifo;.vob;.asf;.wm;.wmv;.wmd;.avi".Contains(aa.Extension.ToLower) Then
-                    Dim bb1 As New WindowMain.ImageFileInPath
-                    bb1.FileFullName = aa.FullName
-                    bb1.FileName = aa.Name
-                    bb1.FileExt = aa.Extension.ToLower
-                    bb1.IsImage = False
-                    OpeningPath.Add(bb1)
+                If FileInFolder.Extension.Length > 0 AndAlso WindowMain.VideoType.Contains(FileInFolder.Extension.ToLower) Then
+                    Dim MyImageFileInPath As New WindowMain.ImageFileInPath
+                    MyImageFileInPath.FileFullName = FileInFolder.FullName
+                    MyImageFileInPath.FileName = FileInFolder.Name
+                    MyImageFileInPath.FileExt = FileInFolder.Extension.ToLower
+                    MyImageFileInPath.IsImage = False
+                    OpeningPath.Add(MyImageFileInPath)
                 End If
             End If
         Next
@@ -212,13 +208,13 @@ Public Class WindowSlide
         If FileExt.Length > 0 Then
             ' FileExt was lower-cased when the list was built, so this test is case-sensitive
             ' against a lower-case list.
-            If ".jpg;.jpeg;.bmp;.png;.gif;.tif;.tiff;.wdp".Contains(FileExt) Then
+            If WindowMain.ImageType.Contains(FileExt) Then
                 If OpenImage(FileName, FileExt) = True Then
                     Return True
                 Else
                     Return False
                 End If
-            ElseIf ".drv-ms;.mpeg;.mpg;.m1v;.mpe;.ifo;.vob;.asf;.wm;.wmv;.wmd;.avi".Contains(FileExt) = True Then
+            ElseIf WindowMain.VideoType.Contains(FileExt) = True Then
                 If OpenVideo(FileName) = True Then
                     Return True
                 Else
@@ -258,8 +254,7 @@ Public Class WindowSlide
                     Dim metadata As BitmapMetadata
                     ' Metadata is read from a second frame opened by path. Any failure here,
                     ' including formats without metadata, leaves rotation at 0 and no title.
-                    Dim frameImage As New Uri(FileName, UriKind.RelativeOrAbsolute)
-                    frame = BitmapFrame.Create(frameImage)
+                    frame = BitmapFrame.Create(New Uri(FileName, UriKind.RelativeOrAbsolute))
                     metadata = CType(frame.Metadata, BitmapMetadata)
                     ' EXIF orientation tag. A missing tag converts to 0, and mirrored values fall
                     ' to Case Else, so those images stay unrotated.
@@ -301,8 +296,7 @@ Public Class WindowSlide
 
     Private Function OpenVideo(ByVal FileName As String) As Boolean
         OpenVideo = False
-        Dim myUri As New Uri(FileName, UriKind.RelativeOrAbsolute)
-        VideoPlayer.VideoSource = myUri
+        VideoPlayer.VideoSource = New Uri(FileName, UriKind.RelativeOrAbsolute)
         ' The slide timer stops during playback; MediaEnded advances instead.
         If myAutoPlayVideo = True Then
             VideoPlaying = True
@@ -404,9 +398,6 @@ Public Class WindowSlide
     End Sub
 
     Private Sub TimerPlayer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimerPlayer.Tick
-        Try
-        Catch ex As Exception
-        End Try
         ShowNext(OpeningFileIndex)
     End Sub
 
