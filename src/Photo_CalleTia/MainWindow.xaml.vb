@@ -136,8 +136,7 @@ Public Class WindowMain
         Try
             ' If the skin dictionary fails to load, the default one is tried. If that also fails,
             ' the current resources stay.
-            Dim ColorRD As ResourceDictionary = Application.LoadComponent(New Uri(MyFunctionClass.mySetting.GetSkinStyleName(SkinStyle) & ".xaml", UriKind.Relative))
-            Me.Resources = ColorRD
+            Me.Resources = Application.LoadComponent(New Uri(MyFunctionClass.mySetting.GetSkinStyleName(SkinStyle) & ".xaml", UriKind.Relative))
         Catch ex As Exception
             Try
                 Me.Resources = Application.LoadComponent(New Uri("ResourceDictionaryDefault.xaml", UriKind.Relative))
@@ -258,21 +257,21 @@ Public Class WindowMain
         '打开同目录下的所有可支持的文件
         OpeningPath.Clear()
         OpeningFileIndex = 0
-        For Each di As FileInfo In dir.GetFiles
+        For Each FileInFolder As FileInfo In dir.GetFiles
             '测试文件类型是否支持，仅支持图片和视频
             ' An empty extension is a substring of either list, so files without one are skipped.
-            If di.Extension.Length > 0 AndAlso ImageType.Contains(di.Extension.ToLower) Then
+            If FileInFolder.Extension.Length > 0 AndAlso ImageType.Contains(FileInFolder.Extension.ToLower) Then
                 Dim MyImageFileInPath As New ImageFileInPath
-                MyImageFileInPath.FileFullName = di.FullName
-                MyImageFileInPath.FileName = di.Name
-                MyImageFileInPath.FileExt = di.Extension.ToLower
+                MyImageFileInPath.FileFullName = FileInFolder.FullName
+                MyImageFileInPath.FileName = FileInFolder.Name
+                MyImageFileInPath.FileExt = FileInFolder.Extension.ToLower
                 MyImageFileInPath.IsImage = True
                 OpeningPath.Add(MyImageFileInPath)
-            ElseIf MySetting.ShowVideo AndAlso di.Extension.Length > 0 AndAlso VideoType.Contains(di.Extension.ToLower) Then
+            ElseIf MySetting.ShowVideo AndAlso FileInFolder.Extension.Length > 0 AndAlso VideoType.Contains(FileInFolder.Extension.ToLower) Then
                 Dim MyImageFileInPath As New ImageFileInPath
-                MyImageFileInPath.FileFullName = di.FullName
-                MyImageFileInPath.FileName = di.Name
-                MyImageFileInPath.FileExt = di.Extension.ToLower
+                MyImageFileInPath.FileFullName = FileInFolder.FullName
+                MyImageFileInPath.FileName = FileInFolder.Name
+                MyImageFileInPath.FileExt = FileInFolder.Extension.ToLower
                 MyImageFileInPath.IsImage = False
                 OpeningPath.Add(MyImageFileInPath)
             End If
@@ -511,8 +510,7 @@ Public Class WindowMain
         OpenVideo = False
         'Image
         Try
-            Dim mediaSource As New Uri(FileName, UriKind.RelativeOrAbsolute)
-            Me.VideoPlayer.VideoSource = mediaSource
+            Me.VideoPlayer.VideoSource = New Uri(FileName, UriKind.RelativeOrAbsolute)
             If MySetting.AutoPlayVideo Then
                 Me.VideoPlayer.PlayVideo()
             End If
@@ -1214,9 +1212,7 @@ Private Sub SaveImageRoate()
                 Tm += Bm
                 Bm = 0
             End If
-            With ImageBorder.Margin
-                ImageBorder.Margin = New Thickness(Lm, Tm, Rm, Bm)
-            End With
+            ImageBorder.Margin = New Thickness(Lm, Tm, Rm, Bm)
         End If
     End Sub
     ''' <summary>
