@@ -60,7 +60,7 @@ Public Class ControlImageMetadata
 
 #End Region
 
-#Region "Default Value3"
+#Region "Title and Comment"
 
     ''' <summary>
     ''' Localized placeholders shown in TextColorDefault when the file has no title or comment.
@@ -106,7 +106,7 @@ Public Class ControlImageMetadata
         PathImageBar.ToolTip = My.Resources.UI_Text.ImageMeta_ImageBarTip
         ' The canvas takes its size from the same constants LoadImageBar uses for its geometry.
         ImageBar.Width = ImageBarWidth
-        ImageBar.Height = ImageBarHeigh
+        ImageBar.Height = ImageBarHeight
 
     End Sub
 
@@ -463,11 +463,11 @@ Public Class ControlImageMetadata
 
 
             '曝光时间
-            exif_Data = EXIF_CYPE_5_String(metadata.GetQuery("/app1/ifd/exif/{ushort=33434}")) '曝光时间 ExposureTime	1/15
+            exif_Data = EXIF_TYPE_5_String(metadata.GetQuery("/app1/ifd/exif/{ushort=33434}")) '曝光时间 ExposureTime	1/15
             myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_ExposureTime, exif_Data))
 
             '光圈	
-            exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=33437}")) 'FNumber	8/5
+            exif_Data = EXIF_TYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=33437}")) 'FNumber	8/5
             ' "F" is added only when a value exists. Example: 8/5 gives "F1.6".
             If exif_Data <> unknown Then
                 exif_Data = "F" & exif_Data
@@ -478,7 +478,7 @@ Public Class ControlImageMetadata
 
         Try
             '焦距
-            exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37386}")) 'FocalLength	4/1
+            exif_Data = EXIF_TYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37386}")) 'FocalLength	4/1
             If exif_Data <> unknown Then
                 ' Left truncates rather than rounds. Example: 4.5454545 gives "4.545mm".
                 exif_Data = Left(exif_Data, 5) & "mm"
@@ -486,7 +486,7 @@ Public Class ControlImageMetadata
             myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_FocalLength, exif_Data))
 
             '曝光补偿
-            exif_Data = EXIF_CYPE_10_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37380}")) 'ExposureBiasValue	0/6
+            exif_Data = EXIF_TYPE_10_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37380}")) 'ExposureBiasValue	0/6
             If exif_Data <> unknown Then
                 ' Only an exact zero gets "±". Example: 0/6 gives "±0EV".
                 If exif_Data = "0" Then
@@ -659,7 +659,7 @@ Public Class ControlImageMetadata
             If exif_Data = Nothing Then
                 exif_Data = unknown
             Else
-                exif_Data = EXIF_CYPE_2_DateTime(exif_Data)
+                exif_Data = EXIF_TYPE_2_DateTime(exif_Data)
                 If exif_Data = Nothing Then
                     exif_Data = unknown
                 End If
@@ -671,7 +671,7 @@ Public Class ControlImageMetadata
 
         Try
             '作者
-            exif_Data = EXIF_GetStringsFormCollection(metadata.Author)  '作者
+            exif_Data = EXIF_GetStringsFromCollection(metadata.Author)  '作者
             Try
                 If exif_Data = Nothing Then
                     ' XP tags hold UTF-16LE bytes; Trim(Chr(0)) removes the NUL terminator before
@@ -710,7 +710,7 @@ Public Class ControlImageMetadata
             myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_Subject, exif_Data))
 
             '标记 Keywords
-            exif_Data = EXIF_GetStringsFormCollection(metadata.Keywords) '标记
+            exif_Data = EXIF_GetStringsFromCollection(metadata.Keywords) '标记
             Try
                 If exif_Data = Nothing Then
                     exif_Data = System.Text.Encoding.Unicode.GetString(metadata.GetQuery("/app1/ifd/{ushort=40094}")).Trim(Chr(0)).Trim   '标记	日本語
@@ -792,7 +792,7 @@ Public Class ControlImageMetadata
 
         '光圈
         Try
-            exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37378}")) '光圈 ApertureValue	0/1
+            exif_Data = EXIF_TYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37378}")) '光圈 ApertureValue	0/1
             ' An APEX value: the f-number is 2^(AV/2). Example: 3 gives F2.828.
             If exif_Data <> unknown Then exif_Data = Math.Pow(2, exif_Data / 2)
         Catch ex As Exception
@@ -817,7 +817,7 @@ Public Class ControlImageMetadata
         myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_Brightness, exif_Data))
 
         '镜头变焦放大倍率
-        exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=41988}")) 'DigitalZoomRatio	0/1
+        exif_Data = EXIF_TYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=41988}")) 'DigitalZoomRatio	0/1
         If exif_Data <> unknown Then
             exif_Data = Left(exif_Data, 5)
         End If
@@ -933,7 +933,7 @@ Public Class ControlImageMetadata
         '/app1/ifd/exif/subifd:{uint=37121}	ComponentsConfiguration	1,2,3,0
 
         '光圈值
-        exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37381}")) 'MaxApertureValue	0/1
+        exif_Data = EXIF_TYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37381}")) 'MaxApertureValue	0/1
         If exif_Data <> unknown Then
             ' An APEX value, like ApertureValue above.
             exif_Data = "F" & Left(Math.Pow(2, exif_Data / 2), 5)
@@ -941,14 +941,14 @@ Public Class ControlImageMetadata
         myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_MaxAperture, exif_Data))
 
         '快门速度
-        exif_Data = EXIF_CYPE_10_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37377}")) 'ShutterSpeedValue	0/1
+        exif_Data = EXIF_TYPE_10_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37377}")) 'ShutterSpeedValue	0/1
         If exif_Data <> unknown Then
             exif_Data = Left(exif_Data, 5)
         End If
         myImageInfos.Add(New ImageInfo(My.Resources.UI_Text.EXIF_ShutterSpeedValue, exif_Data))
 
         '镜头的最近对焦距离
-        exif_Data = EXIF_CYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37382}")) 'SubjectDistance
+        exif_Data = EXIF_TYPE_5_Decimal(metadata.GetQuery("/app1/ifd/exif/{ushort=37382}")) 'SubjectDistance
         If exif_Data <> unknown Then
             exif_Data = Left(exif_Data, 5) & "M"
         End If
@@ -975,7 +975,7 @@ Public Class ControlImageMetadata
     ''' Joins items with single spaces, for example {"a","b"} gives "a b". Returns Nothing for a
     ''' null or empty collection so callers try their fallback tags.
     ''' </summary>
-    Private Function EXIF_GetStringsFormCollection(ByVal Value As ReadOnlyCollection(Of String)) As String
+    Private Function EXIF_GetStringsFromCollection(ByVal Value As ReadOnlyCollection(Of String)) As String
         If Value Is Nothing Then
             Return Nothing
         End If
@@ -993,7 +993,7 @@ Public Class ControlImageMetadata
     ''' Relies on fixed character positions. "2005:12:25 17:29:33" gives 2005, 12, 25, 17, 29, 33,
     ''' formatted with the current culture. Returns Nothing on a short or non-numeric string.
     ''' </summary>
-    Private Function EXIF_CYPE_2_DateTime(ByVal value As String) As String
+    Private Function EXIF_TYPE_2_DateTime(ByVal value As String) As String
         ' ASCII型 時刻表示 将 2005:12:25 17:29:33 - > 2005-12-25 17:29:33
         Try
             Dim t As DateTime = New DateTime(Integer.Parse(value.Substring(0, 4)), _
@@ -1014,7 +1014,7 @@ Public Class ControlImageMetadata
     ''' high 32 bits. Values below 1 are shown as 1/n. Example: 1 over 15 gives d = 0.0667, 1/d =
     ''' 15, "1/15". 8 over 5 gives "1.6". A zero value means the tag is absent.
     ''' </summary>
-    Private Function EXIF_CYPE_5_String(ByVal value As ULong) As String
+    Private Function EXIF_TYPE_5_String(ByVal value As ULong) As String
         'unsigned int 2[列]型 分數表示
         If value = 0 Then
             Return unknown
@@ -1032,7 +1032,7 @@ Public Class ControlImageMetadata
     ''' Same unpacking, returned as full-precision Double text; callers cut it with Left. Example: 4
     ''' over 1 gives "4".
     ''' </summary>
-    Private Function EXIF_CYPE_5_Decimal(ByVal value As ULong) As String
+    Private Function EXIF_TYPE_5_Decimal(ByVal value As ULong) As String
 
         'unsigned int 2[列]型 分數表示
         If value = 0 Then
@@ -1042,10 +1042,10 @@ Public Class ControlImageMetadata
     End Function
 
     ''' <summary>
-    ''' Signed fraction packed like EXIF_CYPE_5. Each half is read as a signed 32-bit number.
+    ''' Signed fraction packed like EXIF_TYPE_5. Each half is read as a signed 32-bit number.
     ''' Example: 0/6 gives "0", and -2/3 gives "-0.666...".
     ''' </summary>
-    Private Function EXIF_CYPE_10_Decimal(ByVal value As Long) As String '10分数表示 曝光补偿
+    Private Function EXIF_TYPE_10_Decimal(ByVal value As Long) As String '10分数表示 曝光补偿
         'int 2[列]型 分數表示
         Try
             If value = 0 Then
@@ -1122,7 +1122,7 @@ Public Class ControlImageMetadata
 #Region "Jpeg of Framework"
                         ' PropertyItem has no public constructor, so one is taken from a bundled
                         ' resource image and every field is overwritten below.
-                        CurrentImage = My.Resources.Resources.i
+                        CurrentImage = My.Resources.i
                         Dim ImageProp As System.Drawing.Imaging.PropertyItem = CurrentImage.PropertyItems(0)
 
                         CurrentImage.Dispose()
@@ -1227,7 +1227,7 @@ Public Class ControlImageMetadata
                     If Not successful Then
 
 #Region "Jpeg of Framework"
-                        CurrentImage = My.Resources.Resources.i
+                        CurrentImage = My.Resources.i
                         Dim ImageProp As System.Drawing.Imaging.PropertyItem = CurrentImage.PropertyItems(0)
 
                         CurrentImage.Dispose()
@@ -1325,7 +1325,7 @@ Public Class ControlImageMetadata
                     If Not successful Then
 
 #Region "Jpeg of Framework"
-                        CurrentImage = My.Resources.Resources.i
+                        CurrentImage = My.Resources.i
                         Dim ImageProp As System.Drawing.Imaging.PropertyItem = CurrentImage.PropertyItems(0)
 
                         CurrentImage.Dispose()
@@ -1482,20 +1482,20 @@ Public Class ControlImageMetadata
     ''' The histogram is 160x60; x steps are 160/32 = 5.
     ''' </summary>
     Private Const ImageBarWidth As Integer = 160
-    Private Const ImageBarHeigh As Integer = 60
+    Private Const ImageBarHeight As Integer = 60
 
     Private Sub LoadImageBar()
 
         ' Shown again only once the new histogram is drawn.
         ImageBar.Visibility = Windows.Visibility.Hidden
         Try
-            Dim fi As FileStream = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Dim fs As FileStream = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
 
             Try
 
                 Dim bi As BitmapImage = New BitmapImage()
                 bi.BeginInit()
-                bi.StreamSource = fi
+                bi.StreamSource = fs
                 ' Both sizes are set, so the image is squeezed to 100x100. The pixel buffer is
                 ' always 100*100*4 = 40000 bytes, whatever the file size.
                 bi.DecodePixelWidth = 100
@@ -1506,52 +1506,52 @@ Public Class ControlImageMetadata
                 ' below indexes.
                 Dim bgra As New FormatConvertedBitmap(bi, PixelFormats.Bgra32, Nothing, 0)
 
-                Dim b1(bgra.PixelWidth * bgra.PixelHeight * 4 - 1) As Byte
-                bgra.CopyPixels(b1, bgra.PixelWidth * 4, 0)
+                Dim PixelBytes(bgra.PixelWidth * bgra.PixelHeight * 4 - 1) As Byte
+                bgra.CopyPixels(PixelBytes, bgra.PixelWidth * 4, 0)
 
                 ' 33 bins, 0..32. Luma 0..255 divided by 8 is rounded on assignment to UInteger,
                 ' so white gives 255/8 = 31.875, which becomes 32.
-                Dim i1(32) As UInteger
-                Dim iDepth As UInteger
-                Dim iBit As UInteger
+                Dim Histogram(32) As UInteger
+                Dim BinIndex As UInteger
+                Dim MaxBinCount As UInteger
 
-                For i As UInteger = 0 To b1.Length - 1 Step 4
+                For i As UInteger = 0 To PixelBytes.Length - 1 Step 4
                     ' Only pixels with alpha above 1 are counted.
-                    If b1(i + 3) > 1 Then
+                    If PixelBytes(i + 3) > 1 Then
                         ' Luma uses the Rec. 601 weights 0.299 R, 0.587 G and 0.114 B.
-                        iDepth = (b1(i + 2) * 0.299 + 0.587 * b1(i + 1) + 0.114 * b1(i)) / 8
-                        i1(iDepth) += 1
+                        BinIndex = (PixelBytes(i + 2) * 0.299 + 0.587 * PixelBytes(i + 1) + 0.114 * PixelBytes(i)) / 8
+                        Histogram(BinIndex) += 1
                         ' The tallest bin is tracked so the curve can be scaled to the canvas
                         ' height.
-                        If i1(iDepth) > iBit Then
-                            iBit = i1(iDepth)
+                        If Histogram(BinIndex) > MaxBinCount Then
+                            MaxBinCount = Histogram(BinIndex)
                         End If
                     End If
                 Next
 
                 Dim pg As New PathGeometry
 
-                Dim pc1 As New PathSegmentCollection
-                Dim ls1 As LineSegment
-                Dim Point1 As Point
+                Dim Segments As New PathSegmentCollection
+                Dim Segment As LineSegment
+                Dim CurvePoint As Point
 
                 For i As Integer = 0 To 32
                     ' x = i*160/32 = 5i. A bin with half the tallest count sits at y = 60 - 30 =
                     ' 30.
-                    Point1 = New Point((i * ImageBarWidth) / 32, ImageBarHeigh - (i1(i) / iBit) * ImageBarHeigh)
-                    ls1 = New LineSegment(Point1, True)
+                    CurvePoint = New Point((i * ImageBarWidth) / 32, ImageBarHeight - (Histogram(i) / MaxBinCount) * ImageBarHeight)
+                    Segment = New LineSegment(CurvePoint, True)
 
-                    pc1.Add(ls1.Clone)
+                    Segments.Add(Segment.Clone)
 
                 Next
 
-                Point1 = New Point(ImageBarWidth, ImageBarHeigh)
-                ls1 = New LineSegment(Point1, True)
-                pc1.Add(ls1.Clone)
+                CurvePoint = New Point(ImageBarWidth, ImageBarHeight)
+                Segment = New LineSegment(CurvePoint, True)
+                Segments.Add(Segment.Clone)
 
                 ' The figure starts at the bottom-left and closes through the bottom-right, so the
                 ' fill is the area under the curve.
-                pg.Figures.Add(New System.Windows.Media.PathFigure(New Point(0, ImageBarHeigh), pc1, True))
+                pg.Figures.Add(New System.Windows.Media.PathFigure(New Point(0, ImageBarHeight), Segments, True))
 
                 PathImageBar.Data = pg
                 ImageBar.Visibility = Windows.Visibility.Visible
@@ -1561,8 +1561,8 @@ Public Class ControlImageMetadata
             End Try
             ' The stream is closed only after CopyPixels has read the decoded pixels.
             Try
-                fi.Close()
-                fi.Dispose()
+                fs.Close()
+                fs.Dispose()
             Catch ex As Exception
             End Try
 
