@@ -1091,12 +1091,12 @@ Public Class ControlImageMetadata
                     Dim decoder As New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                     Dim newimage As BitmapFrame = decoder.Frames(0)
 
-                    Dim bits As InPlaceBitmapMetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
+                    Dim MetadataWriter As InPlaceBitmapMetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
 
                     Dim successful As Boolean
 
-                    bits.Title = ImageTitle.Text
-                    successful = bits.TrySave()
+                    MetadataWriter.Title = ImageTitle.Text
+                    successful = MetadataWriter.TrySave()
                     ' The stream is closed before any retry, so the next decoder opens the file as
                     ' the previous attempt left it.
                     fs.Close()
@@ -1106,11 +1106,11 @@ Public Class ControlImageMetadata
                         fs = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                         decoder = New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                         newimage = decoder.Frames(0) 'TrySave
-                        bits = newimage.CreateInPlaceBitmapMetadataWriter()
+                        MetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
 
-                        bits.SetQuery("/app1/ifd/{ushort=40091}", System.Text.Encoding.Unicode.GetBytes(ImageTitle.Text & Chr(0)))
+                        MetadataWriter.SetQuery("/app1/ifd/{ushort=40091}", System.Text.Encoding.Unicode.GetBytes(ImageTitle.Text & Chr(0)))
 
-                        successful = bits.TrySave()
+                        successful = MetadataWriter.TrySave()
                         fs.Close()
                         fs.Dispose()
                     End If
@@ -1197,12 +1197,12 @@ Public Class ControlImageMetadata
                     Dim decoder As New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                     Dim newimage As BitmapFrame = decoder.Frames(0)
 
-                    Dim bits As InPlaceBitmapMetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
+                    Dim MetadataWriter As InPlaceBitmapMetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
 
                     Dim successful As Boolean
 
-                    bits.Comment = ImageComment.Text
-                    successful = bits.TrySave()
+                    MetadataWriter.Comment = ImageComment.Text
+                    successful = MetadataWriter.TrySave()
 
                     fs.Close()
                     fs.Dispose()
@@ -1212,11 +1212,11 @@ Public Class ControlImageMetadata
                         fs = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                         decoder = New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                         newimage = decoder.Frames(0) 'TrySave
-                        bits = newimage.CreateInPlaceBitmapMetadataWriter()
+                        MetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
 
-                        bits.SetQuery("/app1/ifd/{ushort=40092}", System.Text.Encoding.Unicode.GetBytes(ImageComment.Text & Chr(0)))
+                        MetadataWriter.SetQuery("/app1/ifd/{ushort=40092}", System.Text.Encoding.Unicode.GetBytes(ImageComment.Text & Chr(0)))
 
-                        successful = bits.TrySave()
+                        successful = MetadataWriter.TrySave()
 
                         fs.Close()
                         fs.Dispose()
@@ -1289,15 +1289,15 @@ Public Class ControlImageMetadata
                     Dim decoder As New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                     Dim newimage As BitmapFrame = decoder.Frames(0)
 
-                    Dim bits As InPlaceBitmapMetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
+                    Dim MetadataWriter As InPlaceBitmapMetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
 
                     Dim successful As Boolean
 
                     ' Both scales are written: the star Rating property and the XMP
                     ' MicrosoftPhoto:Rating value as text.
-                    bits.Rating = ImageRating.RatingValue1_5
-                    bits.SetQuery("/xmp/MicrosoftPhoto:Rating", ImageRating.RatingValue.ToString)
-                    successful = bits.TrySave()
+                    MetadataWriter.Rating = ImageRating.RatingValue1_5
+                    MetadataWriter.SetQuery("/xmp/MicrosoftPhoto:Rating", ImageRating.RatingValue.ToString)
+                    successful = MetadataWriter.TrySave()
 
                     fs.Close()
                     fs.Dispose()
@@ -1307,14 +1307,14 @@ Public Class ControlImageMetadata
                         fs = New System.IO.FileStream(ImageFileFullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                         decoder = New JpegBitmapDecoder(fs, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                         newimage = decoder.Frames(0) 'TrySave
-                        bits = newimage.CreateInPlaceBitmapMetadataWriter()
+                        MetadataWriter = newimage.CreateInPlaceBitmapMetadataWriter()
 
                         ' The fallback writes the same two tags the load path reads: 18246 on the
                         ' 1–5 scale and 18249 with RatingValue.
-                        bits.SetQuery("/app1/ifd/{ushort=18246}", ImageRating.RatingValue1_5) '分级 window xp 中的用法
-                        bits.SetQuery("/app1/ifd/{ushort=18249}", ImageRating.RatingValue)
+                        MetadataWriter.SetQuery("/app1/ifd/{ushort=18246}", ImageRating.RatingValue1_5) '分级 window xp 中的用法
+                        MetadataWriter.SetQuery("/app1/ifd/{ushort=18249}", ImageRating.RatingValue)
 
-                        successful = bits.TrySave()
+                        successful = MetadataWriter.TrySave()
 
                         fs.Close()
                         fs.Dispose()
